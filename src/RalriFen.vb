@@ -758,7 +758,7 @@ Public Class RalriFen
                 Dim last As New Point2d(cir.Center.X, cir.Center.Y + cir.Radius)
                 refGeom.pnts.Add(New Geo.SpatialPoint(first.X, first.Y))
                 refGeom.pnts.Add(New Geo.SpatialPoint(mid.X, mid.Y))
-                refGeom.pnts.Add(New Geo.SpatialPoint(mid.X, mid.Y))
+                refGeom.pnts.Add(New Geo.SpatialPoint(last.X, last.Y))
 
                 sqlElement = New SQL_Element(Guid.NewGuid(), DWGUID, getCADTypeString(DBObj), cir.Layer, cir.ColorIndex.ToString, cir.GeometricExtents, LayoutName, cir.Center, cir.Handle.ToString, "", "", "", 0.0, 0.0, cir.Diameter, blockname, "", "", Parentguid, refGeom)
             End If

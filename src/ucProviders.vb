@@ -106,6 +106,8 @@ Public Class ucProviders
         Dim LadezeitVerlauf = New LadezeitVerlauf(m_ds)
         Me.Providers.Add(LadezeitVerlauf)
 
+        Me.Providers.Add(New LaengsteLadezeit(m_ds))
+
         ' The empty entry goes first so the list opens with a blank choice that shows no search
         ' surface.
         Me.Providers.Insert(0, New TORTERIOPlugIn.EmptyProvider)
@@ -147,7 +149,7 @@ Public Class ucProviders
                 ehSearch.Child = Surface
             End If
         Catch ex As Exception
-            LogHandler.ShowError(GetType(DataSearchMain), "Fehler " & ex.Message, ex)
+            LogHandler.ShowError(GetType(F_DataSearch), "Fehler " & ex.Message, ex)
         End Try
     End Sub
 
@@ -164,7 +166,7 @@ Public Class ucProviders
             If selectedResult.Row.Table.Columns.Contains("Handle") AndAlso selectedResult.Row.Table.Columns.Contains("Layoutname") Then
                 Dim handle = selectedResult.Item("Handle").ToString
                 Dim layoutname = selectedResult.Item("Layoutname").ToString
-                zoomToObject(handle, layoutname)
+                RalriFen.zoomToObject(handle, layoutname)
             End If
         Catch ex As Exception
         End Try
