@@ -25,6 +25,7 @@ Public Class LoggingTests
         Assert.All(elements.Where(Function(e) e("Elementtype").Equals("AttributeReference")), Sub(a) Assert.Contains(a("Parent_ID"), doors))
         Assert.Equal("Layout1", elements.Single(Function(e) e("Text").Equals("Title block sheet A1"))("Layoutname"))
         Assert.Equal("LINESTRING (0 0, 100 0)", elements.Single(Function(e) e("Elementtype").Equals("Line"))("Geom"))
+        Assert.StartsWith("POLYGON ((55 50,", elements.Single(Function(e) e("Elementtype").Equals("Circle"))("Geom").ToString)
         ' The Arc has no branch of its own and is logged by the generic one.
         Assert.Equal("*Model_Space", elements.Single(Function(e) e("Elementtype").Equals("Arc"))("Blockname"))
     End Sub
