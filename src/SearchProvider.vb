@@ -21,7 +21,8 @@ Namespace Search
     End Interface
 
     ''' <summary>
-    ''' One field of a search. Value starts empty, so a blank field falls to the provider's default.
+    ''' One field of a search; the surface takes every ParameterType as text. Value starts empty,
+    ''' so a blank field falls to the provider's default.
     ''' </summary>
     Public Class SearchParameter
         Implements ISearchParameter
@@ -29,14 +30,12 @@ Namespace Search
         Public Sub New(ByVal Name As String, ByVal Caption As String, ByVal ParameterType As Type, ByVal Description As String, ByVal MultipleValues As Boolean)
             Me.Name = Name
             Me.Caption = Caption
-            Me.ParameterType = ParameterType
             Me.Description = Description
             Me.MultipleValues = MultipleValues
         End Sub
 
         Public ReadOnly Property Name As String Implements ISearchParameter.Name
         Public ReadOnly Property Caption As String Implements ISearchParameter.Caption
-        Public ReadOnly Property ParameterType As Type
         Public ReadOnly Property Description As String Implements ISearchParameter.Description
         ''' <summary>The value may hold several alternatives split by ";".</summary>
         Public ReadOnly Property MultipleValues As Boolean Implements ISearchParameter.MultipleValues

@@ -53,11 +53,6 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
     Public Class DocumentDestroyedEventArgs
         Inherits EventArgs
-        Public ReadOnly Property FileName As String
-
-        Public Sub New(fileName As String)
-            Me.FileName = fileName
-        End Sub
     End Class
 
     Public Class CommandEventArgs
@@ -130,7 +125,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Friend Sub Close(doc As Document)
             RaiseEvent DocumentToBeDestroyed(Me, New DocumentCollectionEventArgs(doc))
             pDocuments.Remove(doc)
-            RaiseEvent DocumentDestroyed(Me, New DocumentDestroyedEventArgs(doc.Name))
+            RaiseEvent DocumentDestroyed(Me, New DocumentDestroyedEventArgs)
             MdiActiveDocument = pDocuments.LastOrDefault
             If MdiActiveDocument IsNot Nothing Then RaiseEvent DocumentActivated(Me, New DocumentCollectionEventArgs(MdiActiveDocument))
         End Sub

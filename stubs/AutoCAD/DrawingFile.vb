@@ -99,8 +99,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Throw New IO.InvalidDataException("Unknown record: " & f(0))
         End Function
 
+        ''' <summary>Numbers joined by ",", as points and vertices are written.</summary>
+        Private Function Coordinates(ParamArray values As Double()) As String
+            Return String.Join(",", values.Select(Function(v) v.ToString("R", CultureInfo.InvariantCulture)))
+        End Function
+
         Private Function Fields(ParamArray values As Object()) As String
-            Return String.Join("|", values.Select(Function(v) If(TypeOf v Is Double, CDbl(v).ToString("R", CultureInfo.InvariantCulture), If(TypeOf v Is Point3d, Fields(CType(v, Point3d).X, CType(v, Point3d).Y, CType(v, Point3d).Z).Replace("|", ","), CStr(v)))))
+            Return String.Join("|", values.Select(Function(v) If(TypeOf v Is Double, Coordinates(CDbl(v)), If(TypeOf v Is Point3d, Coordinates(CType(v, Point3d).X, CType(v, Point3d).Y, CType(v, Point3d).Z), CStr(v)))))
         End Function
 
         Private Function EntityLine(e As Entity) As String
@@ -115,13 +120,13 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Case "Line" : With CType(e, Line) : Return "LINE" & head & Fields("", .StartPoint, .EndPoint) : End With
                 Case "DBPoint" : Return "POINT" & head & Fields("", CType(e, DBPoint).Position)
                 Case "BlockReference" : With CType(e, BlockReference) : Return "INSERT" & head & Fields("", .Position, .Name) : End With
-                Case "Viewport" : With CType(e, Viewport) : Return "VIEWPORT" & head & Fields("", .CenterPoint, .Width, .Height, Fields(.ViewCenter.X, .ViewCenter.Y).Replace("|", ","), .ViewHeight) : End With
+                Case "Viewport" : With CType(e, Viewport) : Return "VIEWPORT" & head & Fields("", .CenterPoint, .Width, .Height, Coordinates(.ViewCenter.X, .ViewCenter.Y), .ViewHeight) : End With
                 Case "Polyline"
                     Dim pl = CType(e, Polyline)
-                    Return "PLINE" & head & Fields("", If(pl.Closed, "1", "0")) & String.Concat(Enumerable.Range(0, pl.NumberOfVertices).Select(Function(i) "|" & Fields(pl.Vertices(i).X, pl.Vertices(i).Y, pl.Bulges(i)).Replace("|", ",")))
+                    Return "PLINE" & head & Fields("", If(pl.Closed, "1", "0")) & String.Concat(Enumerable.Range(0, pl.NumberOfVertices).Select(Function(i) "|" & Coordinates(pl.Vertices(i).X, pl.Vertices(i).Y, pl.Bulges(i))))
                 Case Else
                     Dim h = CType(e, Hatch)
-                    Return "HATCH" & head & String.Concat(h.Boundary.Select(Function(p) "|" & Fields(p.X, p.Y).Replace("|", ",")))
+                    Return "HATCH" & head & String.Concat(h.Boundary.Select(Function(p) "|" & Coordinates(p.X, p.Y)))
             End Select
         End Function
 
