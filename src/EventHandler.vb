@@ -71,8 +71,9 @@ Public Class EventHandler
             pSQLDB = RalriFen.getSQLDB(SQLServerName, SQLDBName, dbUser, dbPw, integratedSecurity)
             If pSQLDB IsNot Nothing Then
                 If Not String.IsNullOrWhiteSpace(pCommandTableName) Then
-                    ' This also sets pAcadDoc to the active document through removeAllHandlers.
-                    ' The lookup below depends on that, so it must stay after this call.
+                    ' This also sets pAcadDoc to the active document through removeAllHandlers
+                    ' when none is set yet. The lookup below depends on that, so it must stay after
+                    ' this call.
                     addHandlersToDoc()
 
                     pDWGUID = RalriFen.DWGUIDFromDB(pAcadDoc.Name, pSQLDB, pDWGDataTableName, "File_ID", "File_Name")
@@ -121,13 +122,13 @@ Public Class EventHandler
     End Sub
 
     ''' <summary>
-    ''' Document-level handlers are removed only from the current active document. Handlers attached
-    ''' to other documents stay attached.
+    ''' Document-level handlers are removed only from pAcadDoc, or from the current active document
+    ''' when no document is set. Handlers attached to other documents stay attached.
     ''' </summary>
     Private Sub removeAllHandlers()
         Dim pDocMgr As DocumentCollection = Core.Application.DocumentManager
 
-        pAcadDoc = pDocMgr.MdiActiveDocument
+        If pAcadDoc Is Nothing Then pAcadDoc = pDocMgr.MdiActiveDocument
         ' RemoveHandler raises no error for a handler that is not attached. That allows
         ' addHandlersToDoc to call this first.
         RemoveHandler pDocMgr.DocumentActivated, AddressOf DocActivated
@@ -246,9 +247,8 @@ Public Class EventHandler
             runningDocument = e.Document.Name
             pAcadDoc = e.Document
 
-            ' Inside this call, removeAllHandlers replaces pAcadDoc with the MDI active document.
-            ' From here on pAcadDoc and the data collected below refer to that document, which is
-            ' not necessarily e.Document.
+            ' The handlers attach to e.Document, which is not yet the MDI active document; the
+            ' data collected below refers to it too.
             addHandlersToDoc()
 
             pDWGUID = RalriFen.DWGUIDFromDB(runningDocument, pSQLDB, pDWGDataTableName, "File_ID", "File_Name")
@@ -382,6 +382,7 @@ Public Class EventHandler
                 currentCommand.Command_EndStatus = "FAILED"
                 pCurrentCommand.Remove(runningCommand.ToUpper())
             End If
+            If currentCommand Is Nothing Then currentCommand = New RalriFen.SQL_DWGCommand(Guid.NewGuid(), pUserGUID, runningCommand, endTime, endTime, pDWGUID, "FAILED", "", currentLayoutName(), pCADCommand)
 
             ' If the start row was never written this session, the whole entry is inserted.
             ' Otherwise only the end columns are updated.
@@ -391,7 +392,7 @@ Public Class EventHandler
                 Dim changeValues As List(Of (String, Object)) = New List(Of (String, Object))
                 changeValues.Add(New ValueTuple(Of String, Object)("Command_End", endTime))
                 changeValues.Add(New ValueTuple(Of String, Object)("Command_EndStatus", "FAILED"))
-                editEntry("T_Commands", currentCommand.ID, changeValues)
+                editEntry(pCommandTableName, currentCommand.ID, changeValues)
             End If
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error writing DB entry. " & ex.Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -409,9 +410,9 @@ Public Class EventHandler
 
             layoutName = currentLayoutName()
             Dim pDWGCommand As RalriFen.SQL_DWGCommand = New RalriFen.SQL_DWGCommand(Guid.NewGuid(), pUserGUID, runningCommand, startTime, Nothing, pDWGUID, "", "", layoutName, "UNKNOWN")
-            ' Stored under the upper-cased name with type UNKNOWN. It stays pending until an end,
-            ' cancel or fail event with the same name removes it.
-            pCurrentCommand.Add(runningCommand.ToUpper, pDWGCommand)
+            ' Stored under the upper-cased name with type UNKNOWN, replacing a pending entry of the
+            ' same name. It stays pending until an end, cancel or fail event with the name removes it.
+            pCurrentCommand(runningCommand.ToUpper) = pDWGCommand
             writeDBEntry(pDWGCommand, pCommandTableName)
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error writing DB entry. " & ex.Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -470,7 +471,7 @@ Public Class EventHandler
             Dim changeValues As List(Of (String, Object)) = New List(Of (String, Object))
             changeValues.Add(New ValueTuple(Of String, Object)("Command_End", endTime))
             changeValues.Add(New ValueTuple(Of String, Object)("Command_EndStatus", "ENDED"))
-            editEntry("T_Commands", currentCommand.ID, changeValues)
+            editEntry(pCommandTableName, currentCommand.ID, changeValues)
 
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error writing DB entry. " & ex.Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -547,8 +548,8 @@ Public Class EventHandler
 
     ''' <summary>
     ''' Reads "KEY: value" lines. Keys are case-insensitive, unknown keys are ignored, and a
-    ''' repeated key keeps its last value. Split cuts at every colon, so "PASSWORD: ab:cd" yields
-    ''' "ab". A known key with no colon throws on lineInfo(1), which leaves the list empty.
+    ''' repeated key keeps its last value. Split cuts at the first colon only, so "PASSWORD: ab:cd"
+    ''' yields "ab:cd". A known key with no colon throws on lineInfo(1), which leaves the list empty.
     ''' </summary>
     Friend Shared Function readConfig(ByVal FilePath As String) As List(Of String)
         Dim pStartMessage As Long = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
@@ -567,7 +568,7 @@ Public Class EventHandler
             If System.IO.File.Exists(FilePath) = True Then
                 Dim configLines As String() = IO.File.ReadAllLines(FilePath)
                 For Each pLine As String In configLines
-                    Dim lineInfo As String() = Split(pLine, ":")
+                    Dim lineInfo As String() = Split(pLine, ":", 2)
                     Select Case lineInfo(0).ToUpper
                         Case "SERVERNAME"
                             SQLServerName = lineInfo(1).Trim

@@ -60,6 +60,7 @@ Public Class RalriFen
 
         ' Lets the runtime find assemblies placed next to this add-in's DLL. It is registered
         ' before F_DataSearch is created so the form's references can resolve.
+        RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveEventHandler
         AddHandler AppDomain.CurrentDomain.AssemblyResolve, AddressOf ResolveEventHandler
         Dim SearchForm As New F_DataSearch
         SearchForm.Show()
@@ -276,7 +277,7 @@ Public Class RalriFen
                 Dim cmax As Point3d = DB.Extmin
 
 
-                ' Runs after collection and before the insert, and its errors are discarded. The
+                ' Runs after collection and before the insert, and its errors skip the insert. The
                 ' delete and the insert are separate statements, so an insert that fails after the
                 ' delete leaves the file with few or no element rows until the next run.
                 clearOldElementData(ISHSQLDB, DWGCADGuid)
@@ -309,7 +310,7 @@ Public Class RalriFen
     End Sub
     ''' <summary>
     ''' Removes all element rows of this file so the following insert replaces them. Errors are
-    ''' swallowed without a message.
+    ''' passed on, so the insert does not run.
     ''' </summary>
     Private Sub clearOldElementData(ByRef DB As ISHSQLDB, ByVal DWGUID As Guid)
         Try
@@ -318,6 +319,7 @@ Public Class RalriFen
             DB.RunQueryParam("DELETE FROM " + pElementDataTableName + " WHERE File_ID = @DWGUID", {fileTableSearchParam})
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -364,8 +366,8 @@ Public Class RalriFen
                 For Each attID As ObjectId In BL.AttributeCollection
 
                     Dim attData As AttributeReference = TrAct.GetObject(attID, OpenMode.ForRead)
-                    Dim attRefElem As SQL_Element = getAttRefSQLElement(TrAct, attData, DWGUID, SQLElement.ID)
-                    attRefElem.Parent_ID = SQLElement.ID
+                    Dim attRefElem As SQL_Element = getAttRefSQLElement(TrAct, attData, DWGUID, If(SQLElement Is Nothing, Guid.Empty, SQLElement.ID))
+                    If Not attRefElem Is Nothing Then attRefElem.Parent_ID = If(SQLElement Is Nothing, Guid.Empty, SQLElement.ID)
                     If Not attRefElem Is Nothing Then entityList.Add(attRefElem)
                 Next
 
@@ -446,8 +448,8 @@ Public Class RalriFen
 
                 End Try
                 ' Parent_ID comes from the handle cache, that is, from element rows written by an
-                ' earlier run of any drawing, not from rows built in this run.
-                sqlElement = New SQL_Element(Guid.NewGuid(), DWGUID, getCADTypeString(Entity), Entity.Layer, Entity.ColorIndex.ToString, entExt, LayoutName, extentsCenter(entExt), Entity.Handle.ToString, blockHandle.ToString, "", "", 0.0, 0.0, 0.0, Entity.BlockName, "", "", ElementGUIDFromDB(blockHandle))
+                ' earlier run of this drawing, not from rows built in this run.
+                sqlElement = New SQL_Element(Guid.NewGuid(), DWGUID, getCADTypeString(Entity), Entity.Layer, Entity.ColorIndex.ToString, entExt, LayoutName, extentsCenter(entExt), Entity.Handle.ToString, blockHandle.ToString, "", "", 0.0, 0.0, 0.0, Entity.BlockName, "", "", ElementGUIDFromDB(blockHandle, DWGUID))
             End If
         Catch ex As Exception
             MessageAdd2("SQL Insert Error: " + ex.Message)
@@ -590,7 +592,7 @@ Public Class RalriFen
                 attText = attDef.TextString
                 attTextHeight = attDef.Height
                 Dim extent As Extents3d = Nothing
-                sqlElement = New SQL_Element(Guid.NewGuid(), DWGUID, getCADTypeString(DBObj), attDef.Layer, attDef.ColorIndex.ToString, extent, LayoutName, attDef.Position, attDef.Handle.ToString, blockHandle, attDef.TextStyleName, attText, attDef.Rotation, attTextHeight, 0.0, blockname, attName, "", ElementGUIDFromDB(Block.Handle))
+                sqlElement = New SQL_Element(Guid.NewGuid(), DWGUID, getCADTypeString(DBObj), attDef.Layer, attDef.ColorIndex.ToString, extent, LayoutName, attDef.Position, attDef.Handle.ToString, blockHandle, attDef.TextStyleName, attText, attDef.Rotation, attTextHeight, 0.0, blockname, attName, "", ElementGUIDFromDB(Block.Handle, DWGUID))
             End If
 
         Catch ex As Exception
@@ -1152,19 +1154,19 @@ Public Class RalriFen
         Return CADUserGuid
     End Function
     ''' <summary>
-    ''' Reads Handle and ID of every element row in the table, across all drawings. Handles repeat
-    ''' between drawings, so the first row returned for a handle wins. Any error ends the load and
-    ''' returns what was read so far. It opens its own ISHSQLDB from the current settings and
+    ''' Reads Handle and ID of every element row of the drawing; handles repeat between drawings,
+    ''' so other drawings' rows are left out. Any error ends the load and returns what was read so
+    ''' far. It opens its own ISHSQLDB from the current settings and
     ''' replaces pSQLDB.
     ''' </summary>
-    Private Function getAllElementGUIDFromDB() As Dictionary(Of Handle, Guid)
+    Private Function getAllElementGUIDFromDB(ByVal DWGUID As Guid) As Dictionary(Of Handle, Guid)
         Dim handleGUIDDict As New Dictionary(Of Handle, Guid)
         Dim currentDB As ISHSQLDB = getSQLDB(pServer, pDBName, pUser, pPWD, pUseIntegratedSecurity)
         pSQLDB = currentDB
         Try
             If Not pSQLDB Is Nothing Then
 
-                Dim resultTable As DataTable = pSQLDB.RunQueryParam("SELECT ID, Handle FROM " + pElementDataTableName, {})
+                Dim resultTable As DataTable = pSQLDB.RunQueryParam("SELECT ID, Handle FROM " + pElementDataTableName + " WHERE File_ID = @DWGUID", {New SqlParameter("@DWGUID", DWGUID)})
                 If Not resultTable Is Nothing Then
                     If resultTable.Rows.Count > 0 Then
                         If Not resultTable.Rows(0).ItemArray.Length = 0 Then
@@ -1189,14 +1191,14 @@ Public Class RalriFen
         End Try
         Return handleGUIDDict
     End Function
-    Private Function ElementGUIDFromDB(ByVal ElementHandle As Handle) As Guid
+    Private Function ElementGUIDFromDB(ByVal ElementHandle As Handle, ByVal DWGUID As Guid) As Guid
         ' Nothing for a Guid is Guid.Empty, which is returned when the handle is unknown.
         Dim elemGuid As Guid = Nothing
         Try
             ' The map is loaded only while it is empty. When the table is empty or loading failed,
             ' the query runs again on every call.
             If pHandleGUIDDict.Count < 1 Then
-                pHandleGUIDDict = getAllElementGUIDFromDB()
+                pHandleGUIDDict = getAllElementGUIDFromDB(DWGUID)
             End If
             'get data from DB for all elements at once. Dictionary storage for security
             If pHandleGUIDDict.ContainsKey(ElementHandle) Then
@@ -1223,9 +1225,8 @@ Public Class RalriFen
 #End Region
     ''' <summary>
     ''' Reads "KEY:value" lines. Keys ignore case, and unknown keys and blank lines are skipped. The
-    ''' value is the text between the first and second colon, so anything after a second colon is
-    ''' lost. Each line writes its field at once, so lines read before a failure stay in effect,
-    ''' also for later runs.
+    ''' value is the text after the first colon. Each line writes its field at once, so lines read
+    ''' before a failure stay in effect, also for later runs.
     ''' </summary>
     Private Function readConfig(ByVal FilePath As String) As Boolean
         Dim success As Boolean = True
@@ -1240,7 +1241,7 @@ Public Class RalriFen
                 Dim s() As String = IO.File.ReadAllLines(FilePath)
                 For Each line As String In s
                     Dim lineString As String = line
-                    Dim linePars As String() = Split(lineString, ":")
+                    Dim linePars As String() = Split(lineString, ":", 2)
                     Select Case linePars(0).ToUpper
                         Case "SERVERNAME"
                             ' An empty value for SERVERNAME, DBNAME or one of the table keys makes

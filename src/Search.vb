@@ -44,10 +44,12 @@ Public Class Z_UngleichNull
             ' A comma is replaced by a dot because Val only reads "." as the decimal separator.
             ' Val stops at the first character it cannot read and returns 0 for non-numeric input.
             ' Abs makes a negative input work the same as a positive one. For example, "0,5" gives
-            ' -0.5 < Z < 0.5 with Z <> 0.
-            sqlparms.Add(m_ds.GetNewParameter("@pdiff", Math.Abs(Val(Replace(Parameters(0).Value.ToString, ",", ".")))))
+            ' -0.5 < Z < 0.5 with Z <> 0. Of several values split by ";", the largest band holds
+            ' all the others.
+            Dim diff As Double = Split(Replace(Parameters(0).Value.ToString, ",", "."), ";").Max(Function(v) Math.Abs(Val(v)))
+            sqlparms.Add(m_ds.GetNewParameter("@pdiff", diff))
             ' With a difference of 0 the band is empty, so no rows match.
-            sqlparms.Add(m_ds.GetNewParameter("@ndiff", -Math.Abs(Val(Replace(Parameters(0).Value.ToString, ",", ".")))))
+            sqlparms.Add(m_ds.GetNewParameter("@ndiff", -diff))
             dt = m_ds.RunQuery("SELECT * FROM T_Elements where Position_Z < @pdiff AND Position_Z <> '0' AND Position_Z > @ndiff", sqlparms.ToArray)
             If dt IsNot Nothing Then
                 result.Columns.Add(New SearchResultColumn("Elementtype", "Elementtyp", GetType(String)))
@@ -109,10 +111,11 @@ Public Class BlockMitAttributen
 
             Dim dt As New DataTable
             Dim sqlparms As New List(Of DbParameter)
-            ' The block name is matched as a substring. An empty input becomes "%%" and matches
-            ' every block with a non-null name.
+            ' Each block name split by ";" is matched as a substring. An empty input becomes "%%"
+            ' and matches every block with a non-null name.
             sqlparms.Add(m_ds.GetNewParameter("@blockname", "%" & Parameters(0).Value.ToString & "%"))
-            dt = m_ds.RunQuery("SELECT Blockname, ID FROM T_Elements WHERE Elementtype like '%block%' AND Blockname like @blockname", sqlparms.ToArray)
+            If sqlWhere.Item1 <> "" Then sqlparms = sqlWhere.Item2
+            dt = m_ds.RunQuery("SELECT Blockname, ID FROM T_Elements WHERE Elementtype like '%block%' AND " & If(sqlWhere.Item1 = "", "Blockname like @blockname", sqlWhere.Item1), sqlparms.ToArray)
             If dt IsNot Nothing Then
                 result.Columns.Add(New SearchResultColumn("BlockName", "BlockName", GetType(String)))
                 Dim dt2 As New DataTable

@@ -135,6 +135,7 @@ Public Class ucProviders
                 If oldProv Is provider Then Exit Sub
                 ehSearch.Child = Nothing
                 If TypeOf provider Is TORTERIOPlugIn.EmptyProvider Then
+                    SurfaceVM = Nothing
                     Exit Sub
                 End If
 
@@ -169,6 +170,7 @@ Public Class ucProviders
                 RalriFen.zoomToObject(handle, layoutname)
             End If
         Catch ex As Exception
+            LogHandler.ShowError(GetType(F_DataSearch), "Fehler " & ex.Message, ex)
         End Try
     End Sub
 

@@ -11,7 +11,7 @@ Public Class LoggingTests
 
     <Fact>
     Public Sub SQLLogCurrentDrawing_logs_the_file_the_user_and_every_element_once()
-        Fresh()
+        Dim sample As String = Fresh()
         Enter("TORTERIO_SQLLogCurrentDrawing", "TORTERIO_SQLLogCurrentDrawing")
 
         Dim file = Rows("SELECT * FROM T_Files").Single
@@ -28,6 +28,13 @@ Public Class LoggingTests
         Assert.StartsWith("POLYGON ((55 50,", elements.Single(Function(e) e("Elementtype").Equals("Circle"))("Geom").ToString)
         ' The Arc has no branch of its own and is logged by the generic one.
         Assert.Equal("*Model_Space", elements.Single(Function(e) e("Elementtype").Equals("Arc"))("Blockname"))
+
+        ' Two more layers give this drawing's model space the handle of the Sample's first text.
+        Dim other As String = IO.Path.Combine(IO.Path.GetDirectoryName(sample), "Other.dwg")
+        IO.File.WriteAllLines(other, IO.File.ReadAllLines(sample).Take(1).Concat({"LAYER|A|1", "LAYER|B|1"}).Concat(IO.File.ReadAllLines(sample).Skip(1)))
+        Enter("OPEN " & other, "TORTERIO_SQLLogCurrentDrawing")
+        Dim sampleIDs = elements.Select(Function(e) e("ID")).ToList
+        Assert.DoesNotContain(Rows("SELECT * FROM T_Elements").Where(Function(e) Not e("File_ID").Equals(file("File_ID"))), Function(e) sampleIDs.Contains(e("Parent_ID")))
     End Sub
 
     <Fact>
@@ -53,14 +60,14 @@ Public Class LoggingTests
         Dim sample As String = Fresh()
         Dim second As String = IO.Path.Combine(IO.Path.GetDirectoryName(sample), "Second.dwg")
         IO.File.Copy(sample, second)
-        Enter("TORTERIO_StartLogging", "QSAVE", "QSAVE *Cancel*", "FOO", "SETVAR OSMODE 35", "LAYOUT Layout1", "OPEN " & second, "OPEN " & second & ".missing", "CLOSE", "TORTERIO_StopLogging")
+        Enter("TORTERIO_StartLogging", "QSAVE", "QSAVE *Cancel*", "FOO", "FOO", "SETVAR OSMODE 35", "LAYOUT Layout1", "OPEN " & second, "OPEN " & second & ".missing", "CLOSE", "TORTERIO_StopLogging")
 
         Assert.Single(Rows("SELECT * FROM T_Users"))
         Dim commands = Rows("SELECT * FROM T_Commands ORDER BY Command_Number")
         Dim row = Function(name As String, type As String) commands.First(Function(c) c("Command_Name").Equals(name) AndAlso c("Command_Type").Equals(type))
         Assert.Equal({"ENDED", "CANCELLED"}, commands.Where(Function(c) c("Command_Name").Equals("QSAVE")).Select(Function(c) c("Command_EndStatus")))
         Assert.IsType(Of DateTime)(row("QSAVE", "CADCOMMAND")("Command_End"))
-        Assert.Equal(DBNull.Value, row("FOO", "UNKNOWN")("Command_End"))
+        Assert.Equal({DBNull.Value, DBNull.Value}, commands.Where(Function(c) c("Command_Name").Equals("FOO")).Select(Function(c) c("Command_End")))
         Assert.Equal("35", row("OSMODE", "SYSVARCHANGE")("Command_EndStatus"))
         Assert.Equal({"Model", "ENDED"}, {row("LAYOUTCHANGE", "CADCOMMAND")("Layout_Name"), row("LAYOUTCHANGE", "CADCOMMAND")("Command_EndStatus")})
         Assert.Equal({"ENDED", "FAILED"}, commands.Where(Function(c) c("Command_Name").Equals("OPEN")).Select(Function(c) c("Command_EndStatus")))
@@ -70,6 +77,22 @@ Public Class LoggingTests
         Assert.Equal(2, commands.Where(Function(c) c("Command_Name").Equals("DocumentActivated")).Count)
         ' Closing the second drawing logged its elements.
         Assert.Equal(18, Rows("SELECT * FROM T_Elements").Where(Function(e) e("File_ID").Equals(secondFile("File_ID"))).Count)
+    End Sub
+
+    <Fact>
+    Public Sub StartLogging_ends_rows_in_the_configured_command_table()
+        Dim config As String = IO.Path.Combine(Folder, "SQLLogConfig.txt")
+        Dim shipped As String = IO.File.ReadAllText(config)
+        Try
+            Fresh()
+            IO.File.WriteAllText(config, shipped.Replace("COMMANDTABLE: T_Commands", "COMMANDTABLE: T_Log"))
+            Dim script As String = IO.File.ReadAllText(IO.Path.Combine(Folder, "ISHCADLogging.sql"))
+            Query(script.Substring(script.IndexOf("CREATE TABLE T_Commands")).Split(";"c)(0).Replace("T_Commands", "T_Log"))
+            Enter("TORTERIO_StartLogging", "LAYOUT Layout1", "OPEN Missing.dwg", "TORTERIO_StopLogging")
+            Assert.Equal({"ENDED", "FAILED"}, Rows("SELECT * FROM T_Log WHERE Command_Name IN ('LAYOUTCHANGE', 'OPEN') ORDER BY Command_Name").Select(Function(c) c("Command_EndStatus")))
+        Finally
+            IO.File.WriteAllText(config, shipped)
+        End Try
     End Sub
 
     <Fact>
@@ -83,8 +106,8 @@ Public Class LoggingTests
     Public Sub EventHandler_readConfig_reads_the_keys_in_any_case()
         Dim path As String = IO.Path.GetTempFileName
         Assert.Empty(EventHandler.readConfig(path & ".missing"))
-        IO.File.WriteAllLines(path, {"servername: host\db", "DbName: Log", "DWGTABLE: F", "DWGELEMENTTABLE: E", "COMMANDTABLE: C", "USERTABLE: U", "USERNAME: me", "PASSWORD: pw"})
-        Assert.Equal({"host\db", "Log", "F", "E", "C", "U", "me", "pw", "FALSE"}, EventHandler.readConfig(path))
+        IO.File.WriteAllLines(path, {"servername: host\db", "DbName: Log", "DWGTABLE: F", "DWGELEMENTTABLE: E", "COMMANDTABLE: C", "USERTABLE: U", "USERNAME: me", "PASSWORD: p:w"})
+        Assert.Equal({"host\db", "Log", "F", "E", "C", "U", "me", "p:w", "FALSE"}, EventHandler.readConfig(path))
         IO.File.AppendAllLines(path, {"IntegratedSecurity: true"})
         Assert.Equal("TRUE", EventHandler.readConfig(path)(8))
     End Sub

@@ -77,14 +77,14 @@ Public Class SearchTests
 
     <Fact>
     Public Sub BlockMitAttributen_gives_a_column_per_attribute()
-        Dim rows = Search(New BlockMitAttributen(DataSource), "OO")
+        Dim rows = Search(New BlockMitAttributen(DataSource), "WINDOW; OO")
         Assert.Equal(4, rows.Count)
         Assert.Equal({"DOOR", "D-101", "0.90"}, {rows(0)("BlockName"), rows(0)("NUMBER"), rows(0)("WIDTH")})
     End Sub
 
     <Fact>
     Public Sub Z_UngleichNull_finds_elements_off_zero_within_the_difference()
-        Assert.Equal({0.25, 0.25}, Search(New Z_UngleichNull(DataSource), "0,5").Select(Function(r) r("Position_Z")))
+        Assert.Equal({0.25, 0.25}, Search(New Z_UngleichNull(DataSource), "0.1;0,5").Select(Function(r) r("Position_Z")))
         Assert.Empty(Search(New Z_UngleichNull(DataSource), "0.2"))
     End Sub
 

@@ -116,8 +116,9 @@ Namespace Autodesk.AutoCAD.ApplicationServices
             RaiseEvent DocumentCreateStarted(Me, New DocumentCollectionEventArgs(Nothing))
             Dim doc As New Document(db)
             pDocuments.Add(doc)
-            MdiActiveDocument = doc
+            ' As in AutoCAD, the new document becomes the active one only after DocumentCreated.
             RaiseEvent DocumentCreated(Me, New DocumentCollectionEventArgs(doc))
+            MdiActiveDocument = doc
             RaiseEvent DocumentActivated(Me, New DocumentCollectionEventArgs(doc))
             Return doc
         End Function
