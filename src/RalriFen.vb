@@ -367,7 +367,7 @@ Public Class RalriFen
 
                     Dim attData As AttributeReference = TrAct.GetObject(attID, OpenMode.ForRead)
                     Dim attRefElem As SQL_Element = getAttRefSQLElement(TrAct, attData, DWGUID, If(SQLElement Is Nothing, Guid.Empty, SQLElement.ID))
-                    If Not attRefElem Is Nothing Then attRefElem.Parent_ID = If(SQLElement Is Nothing, Guid.Empty, SQLElement.ID)
+                    If Not attRefElem Is Nothing AndAlso Not SQLElement Is Nothing Then attRefElem.Parent_ID = SQLElement.ID
                     If Not attRefElem Is Nothing Then entityList.Add(attRefElem)
                 Next
 
