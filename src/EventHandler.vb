@@ -297,7 +297,8 @@ Public Class EventHandler
     End Sub
 
     ''' <summary>
-    ''' Updates the row written at start instead of inserting a new one.
+    ''' Updates the row written at start instead of inserting a new one. A cancel with no pending
+    ''' start entry inserts a whole CANCELLED row.
     ''' </summary>
     Private Sub CommCancelledHandler(ByVal sender As Object, ByVal e As CommandEventArgs)
         Dim runningCommand As String
@@ -312,6 +313,10 @@ Public Class EventHandler
                 currentCommand.Command_End = endTime
                 currentCommand.Command_EndStatus = "CANCELLED"
                 pCurrentCommand.Remove(runningCommand.ToUpper())
+            End If
+            If currentCommand Is Nothing Then
+                writeDBEntry(New RalriFen.SQL_DWGCommand(Guid.NewGuid(), pUserGUID, runningCommand, endTime, endTime, pDWGUID, "CANCELLED", "", currentLayoutName(), pCADCommand), pCommandTableName)
+                Return
             End If
 
             Dim strCommandName As String = e.GlobalCommandName

@@ -727,6 +727,7 @@ Public Class RalriFen
             End If
 
         Catch ex As Exception
+            MessageAdd2("SQL Insert Error: " + ex.Message)
         End Try
 
         Return sqlElement
