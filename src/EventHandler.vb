@@ -427,15 +427,15 @@ Public Class EventHandler
     Private Sub SysVarChangedHandler(ByVal sender As Object, ByVal e As SystemVariableChangedEventArgs)
         Dim runningCommand As String
         Dim startTime As DateTime
-        Dim sysVarValue As String
+        Dim sysVarName As String
 
         Try
             Dim isChanged As Boolean = e.Changed()
             startTime = RalriFen.getCurrentTime()
             runningCommand = e.Name
-            sysVarValue = e.Name
+            sysVarName = e.Name
 
-            Select Case sysVarValue
+            Select Case sysVarName
                 Case "CLAYER", "*ERRNO"
 
                 Case Else
@@ -565,7 +565,7 @@ Public Class EventHandler
             Dim SQLTableName As String = ""
             Dim SQLCommandTblName As String = ""
             Dim SQLUserTblName As String = ""
-            Dim SQLSecurityTblName As String = ""
+            Dim SQLElementTblName As String = ""
             Dim dbUserName As String = ""
             Dim dbPw As String = ""
             ' A file without an INTEGRATEDSECURITY line gives FALSE.
@@ -582,7 +582,7 @@ Public Class EventHandler
                         Case "DWGTABLE"
                             SQLTableName = lineInfo(1).Trim
                         Case "DWGELEMENTTABLE"
-                            SQLSecurityTblName = lineInfo(1).Trim
+                            SQLElementTblName = lineInfo(1).Trim
                         Case "COMMANDTABLE"
                             SQLCommandTblName = lineInfo(1).Trim
                         Case "USERTABLE"
@@ -604,7 +604,7 @@ Public Class EventHandler
                 result.Add(SQLServerName)
                 result.Add(SQLDBName)
                 result.Add(SQLTableName)
-                result.Add(SQLSecurityTblName)
+                result.Add(SQLElementTblName)
                 result.Add(SQLCommandTblName)
                 result.Add(SQLUserTblName)
                 result.Add(dbUserName)
