@@ -1074,18 +1074,18 @@ Public Class RalriFen
             VPort.UpgradeOpen()
             VPort.UcsPerViewport = False
             Dim VPCenter As Point3d = New Point3d(VPort.ViewCenter.X, VPort.ViewCenter.Y, 0)
-            Dim vwtwarNewWidth As Double = VPort.Width * (VPort.ViewHeight / VPort.Height)
-            Dim min As Point3d = New Point3d(VPCenter.X - vwtwarNewWidth / 2, VPCenter.Y - VPort.ViewHeight / 2, 0)
-            Dim max As Point3d = New Point3d(VPCenter.X + vwtwarNewWidth / 2, VPCenter.Y + VPort.ViewHeight / 2, 0)
-            Dim lrb As Point3d = New Point3d(VPCenter.X - vwtwarNewWidth / 2, VPCenter.Y + VPort.ViewHeight / 2, 0)
-            Dim lrt As Point3d = New Point3d(VPCenter.X + vwtwarNewWidth / 2, VPCenter.Y - VPort.ViewHeight / 2, 0)
+            Dim viewWidth As Double = VPort.Width * (VPort.ViewHeight / VPort.Height)
+            Dim min As Point3d = New Point3d(VPCenter.X - viewWidth / 2, VPCenter.Y - VPort.ViewHeight / 2, 0)
+            Dim max As Point3d = New Point3d(VPCenter.X + viewWidth / 2, VPCenter.Y + VPort.ViewHeight / 2, 0)
+            Dim upperLeft As Point3d = New Point3d(VPCenter.X - viewWidth / 2, VPCenter.Y + VPort.ViewHeight / 2, 0)
+            Dim lowerRight As Point3d = New Point3d(VPCenter.X + viewWidth / 2, VPCenter.Y - VPort.ViewHeight / 2, 0)
 
 
 
             PointCollection.Add(min)
-            PointCollection.Add(lrb)
+            PointCollection.Add(upperLeft)
             PointCollection.Add(max)
-            PointCollection.Add(lrt)
+            PointCollection.Add(lowerRight)
             PointCollection.Add(min)  'IMPORTANT: ATTACH THE FIRST POINT TO THE POINTCOLLECTION AGAIN IN ORDER TO CLOSE THE SHAPE!!!
 
 

@@ -124,10 +124,9 @@ Public Class BlockMitAttributen
                 dt2.Columns.Add("BlockName", GetType(String))
                 For e = 0 To dt.Rows.Count - 1
                     Dim Blockname = dt.Rows(e)("Blockname").ToString
-                    Dim BlockIDesOF = dt.Rows(e)("ID")
                     ' The ID is cast to Guid. An ID of another type throws here, and the search
                     ' then returns Nothing.
-                    Dim BlockID = CType(BlockIDesOF, Guid)
+                    Dim BlockID = CType(dt.Rows(e)("ID"), Guid)
                     Dim sqlparms2 As New List(Of DbParameter)
                     sqlparms2.Add(m_ds.GetNewParameter("@blockid", BlockID))
                     ' One query runs per block, fetching the attribute references whose Parent_ID
