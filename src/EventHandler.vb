@@ -286,7 +286,6 @@ Public Class EventHandler
             runningCommand = e.GlobalCommandName
             layoutName = currentLayoutName()
 
-            Dim strCommandName As String = e.GlobalCommandName
             Dim pDWGCommand As RalriFen.SQL_DWGCommand = New RalriFen.SQL_DWGCommand(Guid.NewGuid(), pUserGUID, runningCommand, startTime, Nothing, pDWGUID, "", "", layoutName, pCADCommand)
             pCurrentCommand.Add(runningCommand, pDWGCommand)
 
@@ -319,7 +318,6 @@ Public Class EventHandler
                 Return
             End If
 
-            Dim strCommandName As String = e.GlobalCommandName
             Dim changeValues As List(Of (String, Object)) = New List(Of (String, Object))
             changeValues.Add(New ValueTuple(Of String, Object)("Command_End", endTime))
             changeValues.Add(New ValueTuple(Of String, Object)("Command_EndStatus", "CANCELLED"))
@@ -430,7 +428,6 @@ Public Class EventHandler
         Dim sysVarName As String
 
         Try
-            Dim isChanged As Boolean = e.Changed()
             startTime = RalriFen.getCurrentTime()
             runningCommand = e.Name
             sysVarName = e.Name

@@ -213,8 +213,6 @@ Public Class RalriFen
 
                 'Drawing Entities
                 Dim elementListChunks As New List(Of Object)
-                Dim sqlDBLayers As New List(Of String)
-                Dim baklist As New List(Of String)
                 'Layerliste
                 Dim LayerTable As LayerTable = TrAct.GetObject(DB.LayerTableId, OpenMode.ForRead)
                 ' Each layer is stored as an element row with default extents, no layout and the
@@ -222,14 +220,12 @@ Public Class RalriFen
                 For Each LayerID As ObjectId In LayerTable
                     Dim Layer As LayerTableRecord = LayerID.GetObject(OpenMode.ForRead)
                     elementListChunks.Add(New SQL_Element(Guid.NewGuid(), DWGCADGuid, getCADTypeString(Layer), Layer.Name, Layer.Color.ColorIndex.ToString, Nothing, "", Point3d.Origin))
-                    If Not baklist.Contains(Layer.Name) Then baklist.Add(Layer.Name)
                 Next
 
 
                 'PS Viewports
 
                 Dim viewports As New Dictionary(Of Handle, Point3dCollection)
-                Dim ChunkInformation As New Dictionary(Of Type, Integer)
 
 
                 Dim TableDictionary As DBDictionary = TrAct.GetObject(DB.LayoutDictionaryId, OpenMode.ForRead)
@@ -273,8 +269,6 @@ Public Class RalriFen
                     elementListChunks.AddRange(collectEntityAsSQLElements(TrAct, element, DWGCADGuid, PaperSpaceID))
                 Next
 
-                Dim cmin As Point3d = DB.Extmax
-                Dim cmax As Point3d = DB.Extmin
 
 
                 ' Runs after collection and before the insert, and its errors skip the insert. The
@@ -345,15 +339,12 @@ Public Class RalriFen
                 ' pLogBlockSubElements starts as False and nothing in this class sets it, so by
                 ' default the entities inside block definitions are not logged.
                 If pLogBlockSubElements Then
-                    Dim BlockName As String = BL.Name
-                    Dim entIDC As New DBObjectCollection
                     Dim BL_TblRec As BlockTableRecord = TrAct.GetObject(BL.BlockTableRecord, OpenMode.ForRead)
 
                     ' Recurses through the definition, and nested block references recurse again,
                     ' one level per nesting depth.
                     For Each subentID As ObjectId In BL_TblRec
                         Dim subent As Entity = TrAct.GetObject(subentID, OpenMode.ForRead)
-                        Dim subentType As Type = subent.GetType
 
                         Dim subentList As List(Of Object) = collectEntityAsSQLElements(TrAct, subent, DWGUID, SQLElement.ID)
                         entityList.AddRange(subentList)
@@ -676,7 +667,6 @@ Public Class RalriFen
                 Dim textRot As Double = textEnt.Rotation
                 Dim textLay As String = textEnt.Layer.Trim
                 Dim textCol As String = textEnt.ColorIndex.ToString
-                Dim textPS As String = textEnt.PlotStyleName
                 Dim textExtent As Extents3d = textEnt.GeometricExtents
 
                 Dim Block As DBObject = TrAct.GetObject(textEnt.BlockId, OpenMode.ForRead)
@@ -685,7 +675,6 @@ Public Class RalriFen
                     Dim BL As BlockReference = Block
                     blockname = BL.BlockName
                 End If
-                Dim blockHandle As String = Block.Handle.ToString
                 Dim refGeom As New Geo.TORTERIOSpatialGeom
                 refGeom.SDO_gtype = 2001
                 refGeom.ElemArray = {1, 1003, 1}
@@ -703,7 +692,6 @@ Public Class RalriFen
                 Dim textRot As Double = textEnt.Rotation
                 Dim textLay As String = textEnt.Layer.Trim
                 Dim textCol As String = textEnt.ColorIndex.ToString
-                Dim textPS As String = textEnt.PlotStyleName
                 Dim textExtent As Extents3d = textEnt.GeometricExtents
                 ' The centre of the extents: min (0,0,0) and max (10,4,0) give (5,2,0). The
                 ' geometry point still uses Location.
@@ -715,7 +703,6 @@ Public Class RalriFen
                     Dim BL As BlockReference = Block
                     blockname = BL.BlockName
                 End If
-                Dim blockHandle As String = Block.Handle.ToString
 
                 Dim refGeom As New Geo.TORTERIOSpatialGeom
                 refGeom.SDO_gtype = 2001
@@ -749,7 +736,6 @@ Public Class RalriFen
                     Dim BL As BlockReference = Block
                     blockname = BL.BlockName
                 End If
-                Dim blockHandle As String = Block.Handle.ToString
 
                 Dim refGeom As New Geo.TORTERIOSpatialGeom
                 refGeom.SDO_gtype = 2003
@@ -785,7 +771,6 @@ Public Class RalriFen
 
                 Dim blockname As String = ""
                 Dim blockOwnerPath As String = ""
-                Dim blocksubpath As String = ""
                 If Block.GetType = GetType(BlockReference) Then
                     'Block inserted in another block 'Block inside a block: Reference DWG knot possible if OwnerObject is of type BlockReference ('Nested blocks). Reference DWG determinable via BlockReference.BlockTableReference.XrefDatabase(False).Filename
                     Dim BLOwner As BlockReference = Block
@@ -797,7 +782,6 @@ Public Class RalriFen
                     blockOwnerPath = BTR.PathName
                     'check if xref
                     If BTR.IsFromExternalReference Then
-                        Dim isXref As Boolean = BTR.XrefStatus <> XrefStatus.NotAnXref
                         blockname = BL.Name
                         blockOwnerPath = BTR.Database.Filename
                         Dim xrefDB As Database = BTR.GetXrefDatabase(True)
@@ -811,8 +795,6 @@ Public Class RalriFen
 
 
                 End If
-                blocksubpath = "Blockpfad: " + blockOwnerPath
-                Dim blockHandle As String = Block.Handle.ToString
                 Dim defminrefGeom As New Geo.TORTERIOSpatialGeom
                 defminrefGeom.SDO_gtype = 2001
                 defminrefGeom.ElemArray = {1, 1003, 1}
@@ -896,7 +878,6 @@ Public Class RalriFen
                     Dim BLEnt As BlockReference = Block
                     blockname = BLEnt.BlockName
                 End If
-                Dim blockHandle As String = Block.Handle.ToString
                 Dim defminrefGeom As New Geo.TORTERIOSpatialGeom
                 defminrefGeom.SDO_gtype = 2001
                 defminrefGeom.ElemArray = {1, 1003, 1}
@@ -960,7 +941,6 @@ Public Class RalriFen
                     Dim BLEnt As BlockReference = Block
                     blockname = BLEnt.BlockName
                 End If
-                Dim blockHandle As String = Block.Handle.ToString
                 Dim defminrefGeom As New Geo.TORTERIOSpatialGeom
                 defminrefGeom.SDO_gtype = 2001
                 defminrefGeom.ElemArray = {1, 1003, 1}
@@ -1233,16 +1213,10 @@ Public Class RalriFen
         Dim success As Boolean = True
 
         Try
-            Dim dwgTableName As String = ""
-            Dim dwgElementTableName As String = ""
-            Dim commandTableName As String = ""
-            Dim usernameTable As String = ""
-            Dim serverName As String = ""
             If IO.File.Exists(FilePath) Then
                 Dim s() As String = IO.File.ReadAllLines(FilePath)
                 For Each line As String In s
-                    Dim lineString As String = line
-                    Dim linePars As String() = Split(lineString, ":", 2)
+                    Dim linePars As String() = Split(line, ":", 2)
                     Select Case linePars(0).ToUpper
                         Case "SERVERNAME"
                             ' An empty value for SERVERNAME, DBNAME or one of the table keys makes
@@ -1340,7 +1314,6 @@ Public Class RalriFen
     Friend Shared Function insertSQLDWGCommand(ByRef SQLDB As ISHSQLDB, ByVal DWGCommandElement As SQL_DWGCommand, ByVal TableName As String) As Boolean
         Dim success As Boolean = True
         Try
-            Dim dateend As String = "@commandEnd"
 
             Dim params As New List(Of TORTERIOParameter)
             params.Add(New TORTERIOParameter("ID", DWGCommandElement.ID))
@@ -1934,7 +1907,6 @@ Public Class RalriFen
                         Dim Center As Point3d
                         Dim Height As Double = 2.0
                         Dim Width As Double = 2.0
-                        Dim iPViewID As New ObjectId()
 
                         ZoomView = New ViewTableRecord
 
@@ -2004,7 +1976,6 @@ Public Class RalriFen
     ''' </summary>
     Private Shared Function getEntityExtents(ByVal Entity As Entity) As Extents3d
 
-        Dim Obj As DBObject = Entity
         Dim EntityBound As Extents3d = Nothing
         Try
             EntityBound = Entity.GeometricExtents()

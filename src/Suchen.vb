@@ -255,7 +255,6 @@ Public Class OftGespeichert
 
                 For i As Integer = 0 To DT.Rows.Count - 1
 
-                    Dim row As DataRow = DT.Rows(i)
                     newSearchResult.InsertResultEntry(New SearchResultEntryForDataRow(DT.Rows(i)), i)
                 Next
             End If
@@ -350,7 +349,6 @@ Public Class CommandOhneEnde
                 For i As Integer = 0 To DT.Rows.Count - 1
 
 
-                    Dim row As DataRow = DT.Rows(i)
                     newSearchResult.InsertResultEntry(New SearchResultEntryForDataRow(DT.Rows(i)), i)
                 Next
             End If
@@ -449,7 +447,6 @@ Public Class DWGSuche
                 For i As Integer = 0 To DT.Rows.Count - 1
 
 
-                    Dim row As DataRow = DT.Rows(i)
                     newSearchResult.InsertResultEntry(New SearchResultEntryForDataRow(DT.Rows(i)), i)
                 Next
             End If
@@ -552,7 +549,6 @@ Public Class AttributSuche
 
                     For i As Integer = 0 To DT.Rows.Count - 1
 
-                        Dim row As DataRow = DT.Rows(i)
                         newSearchResult.InsertResultEntry(New SearchResultEntryForDataRow(DT.Rows(i)), i)
                     Next
                 End If

@@ -26,7 +26,7 @@ Namespace Autodesk.AutoCAD.ApplicationServices
 
             Public Shared Sub SetSystemVariable(name As String, value As Object)
                 pVariables(name) = value
-                RaiseEvent SystemVariableChanged(Nothing, New SystemVariableChangedEventArgs(name.ToUpper, True))
+                RaiseEvent SystemVariableChanged(Nothing, New SystemVariableChangedEventArgs(name.ToUpper))
             End Sub
         End Class
     End Namespace
@@ -34,11 +34,9 @@ Namespace Autodesk.AutoCAD.ApplicationServices
     Public Class SystemVariableChangedEventArgs
         Inherits EventArgs
         Public ReadOnly Property Name As String
-        Public ReadOnly Property Changed As Boolean
 
-        Public Sub New(name As String, changed As Boolean)
+        Public Sub New(name As String)
             Me.Name = name
-            Me.Changed = changed
         End Sub
     End Class
 

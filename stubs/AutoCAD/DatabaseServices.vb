@@ -14,10 +14,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         OpenForReadAndAllShare = 3
     End Enum
 
-    Public Enum XrefStatus
-        NotAnXref = 0
-    End Enum
-
     Public Structure Handle
         Public ReadOnly Property Value As Long
 
@@ -203,7 +199,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ' The stand-in knows no external references.
         Public ReadOnly Property PathName As String = ""
         Public ReadOnly Property IsFromExternalReference As Boolean = False
-        Public ReadOnly Property XrefStatus As XrefStatus = XrefStatus.NotAnXref
 
         Public Function GetXrefDatabase(includeUnresolved As Boolean) As Database
             Return Nothing
@@ -324,23 +319,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Return Layouts.ObjectId
             End Get
         End Property
-
-        Public ReadOnly Property Extmin As Point3d
-            Get
-                Return ModelExtents.MinPoint
-            End Get
-        End Property
-
-        Public ReadOnly Property Extmax As Point3d
-            Get
-                Return ModelExtents.MaxPoint
-            End Get
-        End Property
-
-        Private Function ModelExtents() As Extents3d
-            Dim ms = CType(Blocks.Records.First(Function(r) r.Name = BlockTableRecord.ModelSpace), BlockTableRecord)
-            Return Extents3d.FromPoints(ms.Entities.SelectMany(Function(e) e.ExtentPoints))
-        End Function
 
         ''' <summary>Gives the object a handle and an owner; an entity joins its owner's entity list.</summary>
         Friend Function Add(Of T As DBObject)(obj As T, owner As DBObject) As T

@@ -9,7 +9,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Inherits DBObject
         Public Property Layer As String = "0"
         Public Property ColorIndex As Integer = 256
-        Public ReadOnly Property PlotStyleName As String = "ByLayer"
 
         ''' <summary>Stand-in only: set by Highlight.</summary>
         Public ReadOnly Property IsHighlighted As Boolean
